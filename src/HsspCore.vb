@@ -161,7 +161,7 @@ Friend NotInheritable Class TrialSession
         ' The new record is flushed to disk under a temporary name before it replaces the real
         ' file. A crash mid-write then leaves the previous record intact.
         Using stream As New FileStream(staging, FileMode.Create, FileAccess.Write, FileShare.None) : stream.Write(bytes, 0, bytes.Length) : stream.Flush(True) : End Using
-        File.Move(staging, _path, True)
+        If File.Exists(_path) Then File.Replace(staging, _path, Nothing) Else File.Move(staging, _path)
         ' The backup is refreshed only after the main file is replaced, so at least one copy
         ' always holds a complete record.
         File.Copy(_path, _path & ".bak", True)

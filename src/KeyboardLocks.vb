@@ -36,3 +36,12 @@ Friend NotInheritable Class KeyboardLocks
         Return IsOn(key) = enabled
     End Function
 End Class
+
+''' <summary>
+''' The values match the Windows virtual-key codes: 20 = 0x14, 144 = 0x90, 145 = 0x91.
+''' </summary>
+Friend Enum KeyboardLock
+    CapsLock = 20
+    NumLock = 144
+    ScrollLock = 145
+End Enum

@@ -56,11 +56,11 @@ Friend NotInheritable Class LoginSessionStore
         Dim stateJson = JsonSerializer.SerializeToUtf8Bytes(state)
         ' Flush to disk before replacing the state file.
         Using stream As New FileStream(temporaryPath, FileMode.CreateNew, FileAccess.Write, FileShare.None, 4096, FileOptions.WriteThrough)
-            stream.Write(stateJson)
+            stream.Write(stateJson, 0, stateJson.Length)
             stream.Flush(True)
         End Using
         ' The old state file is replaced only after the new one is fully flushed, so an
         ' interrupted write leaves the previous state in place.
-        File.Move(temporaryPath, _path, overwrite:=True)
+        If File.Exists(_path) Then File.Replace(temporaryPath, _path, Nothing) Else File.Move(temporaryPath, _path)
     End Sub
 End Class

@@ -3,6 +3,9 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
 Imports Microsoft.Win32
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Security
 
 ''' <summary>
 ''' Loads and checks the signed activation file for this PC and Windows account. The constructor
@@ -23,16 +26,16 @@ Friend NotInheritable Class SubscriptionLicense
         Dim hardwareId = If(machine, CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Cryptography",
                                                             "MachineGuid", Environment.MachineName)))
         ' The id is the first 24 hex characters (12 bytes) of the SHA-256 of the source string, in
-        ' the uppercase form Convert.ToHexString writes.
-        _MachineId = If(machine, Convert.ToHexString(
-            System.Security.Cryptography.SHA256.HashData(Encoding.UTF8.GetBytes(hardwareId))).Substring(0, 24))
-        ' The computer name is paired with the current account SID, so another Windows user on the
+        ' uppercase.
+        _MachineId = If(machine, BitConverter.ToString(
+            SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(hardwareId))).Replace("-", "").Substring(0, 24))
+        ' The computer name is paired with the current account name, so another Windows user on the
         ' same PC gets a different id.
         Dim deviceBasis = If(device, Environment.MachineName & "|" &
-                                     System.Security.Principal.WindowsIdentity.GetCurrent().User.Value)
+                                     System.Security.Principal.WindowsIdentity.GetCurrent().Name)
         ' Same 24-character truncation as MachineId. A passed device value is used as is.
-        _DeviceId = If(device, Convert.ToHexString(
-            System.Security.Cryptography.SHA256.HashData(Encoding.UTF8.GetBytes(deviceBasis))).Substring(0, 24))
+        _DeviceId = If(device, BitConverter.ToString(
+            SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(deviceBasis))).Replace("-", "").Substring(0, 24))
         _path = Path.Combine(
             If(folder, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "HSSPPrime")),
             "subscription.json")
@@ -107,7 +110,7 @@ Friend NotInheritable Class SubscriptionLicense
             stream.Write(bytes, 0, bytes.Length)
             stream.Flush(True)
         End Using
-        File.Move(tempPath, _path, True)
+        If File.Exists(_path) Then File.Replace(tempPath, _path, Nothing) Else File.Move(tempPath, _path)
         ' The grant is replaced only after the file is in place.
         _grant = grant
     End Sub
@@ -121,14 +124,14 @@ Friend NotInheritable Class SubscriptionLicense
         ' constructor swallows and InstallJson passes to its caller.
         Dim payload = Convert.FromBase64String(envelope.Payload)
         Using rsaKey = RSA.Create()
-            rsaKey.ImportFromPem(_publicKey)
+            rsaKey.ImportParameters(DotNetUtilities.ToRSAParameters(CType(New PemReader(New StringReader(_publicKey)).ReadObject(), RsaKeyParameters)))
             Dim signature = Convert.FromBase64String(envelope.Signature)
             ' The signature covers the raw payload bytes (RSA, PKCS#1 v1.5, SHA-256) and is
             ' checked before the payload is parsed.
             If Not rsaKey.VerifyData(payload, signature, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1) Then
                 ' Fall back to the second bundled public key.
                 Using legacy = New StreamReader(GetType(SubscriptionLicense).Assembly.GetManifestResourceStream("HSSPPrime.LivePublicKey"))
-                    rsaKey.ImportFromPem(legacy.ReadToEnd())
+                    rsaKey.ImportParameters(DotNetUtilities.ToRSAParameters(CType(New PemReader(legacy).ReadObject(), RsaKeyParameters)))
                 End Using
                 If Not rsaKey.VerifyData(payload, signature, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1) Then
                     Throw New InvalidDataException("Activation signature is invalid.")

@@ -215,7 +215,7 @@ Partial Friend NotInheritable Class WebsiteLoginForm
                 request.Headers.Add("Cookie", String.Join("; ", cookies.Select(Function(c) $"{c.Name}={c.Value}")))
                 request.Content = New FormUrlEncodedContent(fields)
                 Using response = Await _client.SendAsync(request, cancellation)
-                    Dim body = Await response.Content.ReadAsStringAsync(cancellation)
+                    Dim body = Await response.Content.ReadAsStringAsync()
                     If generation <> _generation OrElse IsDisposed Then Return "Session changed while reporting."
                     If Not response.IsSuccessStatusCode Then Return $"Live report rejected (HTTP {CInt(response.StatusCode)})."
                     Using document As JsonDocument = JsonDocument.Parse(body)
