@@ -59,6 +59,8 @@ Public Class JobTests
             form._lineButtons(1).PerformClick()
             Assert.Equal(Not wasOn, KeyboardLocks.IsOn(KeyboardLock.NumLock))
             Assert.Equal(Not wasOn, form._lineButtons(1).IsOn)
+            ' The switch is reported to the line files.
+            Assert.True(WaitFor(Function() File.ReadAllText(Path.Combine(SiteData, "line2state.txt")) = If(wasOn, "OFF", "ON")))
         End Using
     End Sub
 
@@ -100,13 +102,21 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub SwitchingAGateNamedScrollLockLineOpensTheGateTimer()
+    Public Sub TriggeredGateNamedScrollLockLineOpensTheGateTimer()
         Directory.CreateDirectory(AppData)
         File.WriteAllText(Path.Combine(AppData, "line-names.txt"),
                           "HSSP_LINE_NAMES_V1 " & JsonSerializer.Serialize(New LineNames With {.Scroll = "Main Gate"}) & vbLf)
         Using form = OpenUnlockedMainForm()
             Dim opening = Not KeyboardLocks.IsOn(KeyboardLock.ScrollLock)
-            form._lineButtons(2).PerformClick()
+            ' The code arrives through the default web trigger file, polled every 3 seconds.
+            Dim trigger = Path.Combine(SiteData, "2r.txt")
+            File.WriteAllText(trigger, If(opening, "line3on", "line3off"))
+            Try
+                Assert.True(WaitFor(Function() form.OwnedForms.OfType(Of GateProgressForm)().Any()))
+            Finally
+                File.WriteAllText(trigger, "idle")
+            End Try
+            Assert.Equal(opening, KeyboardLocks.IsOn(KeyboardLock.ScrollLock))
             Dim gate = form.OwnedForms.OfType(Of GateProgressForm)().Single()
             Assert.Equal("Main Gate · Gate timer", gate.Text)
             Assert.Contains(If(opening, "Opening", "Closing"), gate.Controls.OfType(Of Label)().First().Text)
