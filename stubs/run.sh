@@ -30,9 +30,10 @@ fi
 
 mkdir -p "$run/native"
 # A self-signed certificate for the three names, trusted by Mono: the machine store as root (it
-# serves any HOME), otherwise the user's store; the system's own authorities stay trusted.
+# serves any HOME), otherwise the user's store; the system's own authorities stay trusted. Mono
+# files a certificate under its subject's hash, so each one gets a subject of its own.
 if [ ! -s "$run/site.crt" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 825 -subj "/CN=HSSP Prime website stand-in" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 825 -subj "/CN=HSSP Prime website stand-in $(openssl rand -hex 4)" \
     -addext "subjectAltName=DNS:lanverex.example,DNS:triggers.example,DNS:lanverex.co.za" \
     -addext "basicConstraints=critical,CA:TRUE" -keyout "$run/site.key" -out "$run/site.crt" 2>/dev/null
 fi
