@@ -60,7 +60,8 @@ Public Class JobTests
             Assert.Equal(Not wasOn, KeyboardLocks.IsOn(KeyboardLock.NumLock))
             Assert.Equal(Not wasOn, form._lineButtons(1).IsOn)
             ' The switch is reported to the line files.
-            Assert.True(WaitFor(Function() File.ReadAllText(Path.Combine(SiteData, "line2state.txt")) = If(wasOn, "OFF", "ON")))
+            Dim lineFile = Path.Combine(SiteData, "line2state.txt")
+            Assert.True(WaitFor(Function() File.Exists(lineFile) AndAlso File.ReadAllText(lineFile) = If(wasOn, "OFF", "ON")))
         End Using
     End Sub
 
