@@ -115,6 +115,15 @@ Friend NotInheritable Class SubscriptionLicense
         _grant = grant
     End Sub
 
+    ''' <summary>
+    ''' Reads a PEM public key, as RSA.ImportFromPem does on newer frameworks. Text without one throws.
+    ''' </summary>
+    Private Shared Function ReadPublicKey(pem As TextReader) As RSAParameters
+        Dim key = TryCast(New PemReader(pem).ReadObject(), RsaKeyParameters)
+        If key Is Nothing Then Throw New ArgumentException("No public key is installed to check the activation signature.")
+        Return DotNetUtilities.ToRSAParameters(key)
+    End Function
+
     Private Function Validate(json As String) As SubscriptionGrant
         ' This counts characters, not bytes, so it is a looser guard than the file-size check.
         If json.Length > 8192 Then Throw New InvalidDataException("Invalid activation file.")
@@ -124,14 +133,14 @@ Friend NotInheritable Class SubscriptionLicense
         ' constructor swallows and InstallJson passes to its caller.
         Dim payload = Convert.FromBase64String(envelope.Payload)
         Using rsaKey = RSA.Create()
-            rsaKey.ImportParameters(DotNetUtilities.ToRSAParameters(CType(New PemReader(New StringReader(_publicKey)).ReadObject(), RsaKeyParameters)))
+            rsaKey.ImportParameters(ReadPublicKey(New StringReader(_publicKey)))
             Dim signature = Convert.FromBase64String(envelope.Signature)
             ' The signature covers the raw payload bytes (RSA, PKCS#1 v1.5, SHA-256) and is
             ' checked before the payload is parsed.
             If Not rsaKey.VerifyData(payload, signature, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1) Then
                 ' Fall back to the second bundled public key.
                 Using legacy = New StreamReader(GetType(SubscriptionLicense).Assembly.GetManifestResourceStream("HSSPPrime.LivePublicKey"))
-                    rsaKey.ImportParameters(DotNetUtilities.ToRSAParameters(CType(New PemReader(legacy).ReadObject(), RsaKeyParameters)))
+                    rsaKey.ImportParameters(ReadPublicKey(legacy))
                 End Using
                 If Not rsaKey.VerifyData(payload, signature, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1) Then
                     Throw New InvalidDataException("Activation signature is invalid.")

@@ -163,7 +163,7 @@ Public Class JobTests
         Dim file = Path.Combine(folder, "activation.json")
         Dim payload = JsonSerializer.SerializeToUtf8Bytes(New SubscriptionGrant With {.Tier = 3, .Product = "HSSPPrime", .DeviceId = license.DeviceId, .ExpiresUtc = DateTimeOffset.UtcNow.AddDays(30)})
         IO.File.WriteAllText(file, JsonSerializer.Serialize(New SignedActivation With {.Payload = Convert.ToBase64String(payload), .Signature = Convert.ToBase64String(New Byte(255) {})}))
-        Assert.ThrowsAny(Of Exception)(Sub() license.ImportFile(file))
+        Assert.Throws(Of ArgumentException)(Sub() license.ImportFile(file))
         Assert.Equal(0, license.ThemeTier)
         Assert.False(license.HasInstalledActivation)
         Using login As New WebsiteLoginForm()

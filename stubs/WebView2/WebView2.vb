@@ -9,7 +9,7 @@ Namespace Microsoft.Web.WebView2.WinForms
         Inherits Control
 
         Private ReadOnly _address As New TextBox With {.Dock = DockStyle.Top}
-        Private ReadOnly _page As New TextBox With {.Multiline = True, .Dock = DockStyle.Fill, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical}
+        Private ReadOnly _page As New Label With {.Dock = DockStyle.Fill, .Padding = New Padding(8), .UseMnemonic = False}
         Private _core As CoreWebView2
 
         Public Sub New()
@@ -35,7 +35,7 @@ Namespace Microsoft.Web.WebView2.WinForms
 
         Private Sub ShowPage(address As String, text As String)
             _address.Text = address
-            _page.Text = text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+            _page.Text = text
         End Sub
     End Class
 End Namespace
