@@ -7,14 +7,14 @@ set -euo pipefail
 mode=${1:-start}
 root=$(cd "$(dirname "$0")/.." && pwd)
 run="$root/.run"
-sudo=""
-[ "$(id -u)" -eq 0 ] || sudo=sudo
+# /etc/hosts, the machine's Mono trust store and port 443 need root.
+[ "$(id -u)" -eq 0 ] || exec sudo -E bash "$0" "$@"
 
 # The website names point at this machine before anything else runs: lanverex.co.za is a real
 # domain that must never be reached.
 for host in lanverex.example triggers.example lanverex.co.za; do
   awk -v h="$host" '$1 == "127.0.0.1" { for (i = 2; i <= NF; i++) if ($i == h) found = 1 } END { exit !found }' /etc/hosts ||
-    echo "127.0.0.1 $host" | $sudo tee -a /etc/hosts >/dev/null
+    echo "127.0.0.1 $host" >> /etc/hosts
 done
 
 need=()
@@ -24,21 +24,21 @@ command -v openssl >/dev/null || need+=(openssl)
 command -v gcc >/dev/null || need+=(gcc)
 command -v curl >/dev/null || need+=(curl)
 if [ ${#need[@]} -gt 0 ]; then
-  $sudo apt-get update -qq
-  DEBIAN_FRONTEND=noninteractive $sudo apt-get install -y -qq "${need[@]}" >/dev/null
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
 
 mkdir -p "$run/native"
-# A self-signed certificate for the three names, trusted by Mono: the machine store as root (it
-# serves any HOME), otherwise the user's store; the system's own authorities stay trusted. Mono
-# files a certificate under its subject's hash, so each one gets a subject of its own.
+# A self-signed certificate for the three names, trusted in Mono's machine store, which serves any
+# HOME; the system's own authorities stay trusted. Mono files a certificate under its subject's
+# hash, so each one gets a subject of its own.
 if [ ! -s "$run/site.crt" ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 825 -subj "/CN=HSSP Prime website stand-in $(openssl rand -hex 4)" \
     -addext "subjectAltName=DNS:lanverex.example,DNS:triggers.example,DNS:lanverex.co.za" \
     -addext "basicConstraints=critical,CA:TRUE" -keyout "$run/site.key" -out "$run/site.crt" 2>/dev/null
 fi
 cat /etc/ssl/certs/ca-certificates.crt "$run/site.crt" > "$run/trust.crt"
-if [ -z "$sudo" ]; then cert-sync --quiet "$run/trust.crt"; else cert-sync --quiet --user "$run/trust.crt"; fi
+cert-sync --quiet "$run/trust.crt"
 
 dotnet build "$root/src/HSSPPrime.vbproj" -c Release -nologo -v q
 dotnet build "$root/stubs/Website/Website.vbproj" -c Release -nologo -v q
