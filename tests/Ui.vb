@@ -26,8 +26,8 @@ Friend Module Ui
     End Function
 
     Public Function Result(Of T)(task As Task(Of T)) As T
-        Assert.True(WaitFor(Function() task.IsCompleted), "The task did not finish.")
-        Return task.GetAwaiter().GetResult()
+        Complete(task)
+        Return task.Result
     End Function
 
     Public Sub Complete(task As Task)
