@@ -29,10 +29,12 @@ Friend NotInheritable Class SubscriptionLicense
         ' uppercase.
         _MachineId = If(machine, BitConverter.ToString(
             SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(hardwareId))).Replace("-", "").Substring(0, 24))
-        ' The computer name is paired with the current account name, so another Windows user on the
-        ' same PC gets a different id.
+        ' The computer name is paired with the current account SID, so another Windows user on the
+        ' same PC gets a different id. Mono does not implement the SID (User), so there the account
+        ' name stands in for it.
+        Dim identity = System.Security.Principal.WindowsIdentity.GetCurrent()
         Dim deviceBasis = If(device, Environment.MachineName & "|" &
-                                     System.Security.Principal.WindowsIdentity.GetCurrent().Name)
+                                     If(Environment.OSVersion.Platform = PlatformID.Win32NT, identity.User.Value, identity.Name))
         ' Same 24-character truncation as MachineId. A passed device value is used as is.
         _DeviceId = If(device, BitConverter.ToString(
             SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(deviceBasis))).Replace("-", "").Substring(0, 24))

@@ -37,8 +37,10 @@ Public Class JobTests
             End Using
             Assert.False(Result(restored.VerifyAsync()))
             Assert.False(restored.HasSavedSession)
+            Assert.True(New LoginSessionStore().Load().LoggedOut)
+            ' Signing in again replaces the restored session cookie.
+            SignIn(restored)
         End Using
-        Assert.True(New LoginSessionStore().Load().LoggedOut)
     End Sub
 
     <Fact>

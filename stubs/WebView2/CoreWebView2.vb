@@ -65,9 +65,15 @@ Namespace Microsoft.Web.WebView2.Core
             Return New CoreWebView2Cookie With {.Name = name, .Value = value, .Domain = domain, .Path = path}
         End Function
 
+        ''' <summary>
+        ''' A domain without a leading dot makes a host-only cookie, which the host's own Set-Cookie
+        ''' of the same name and path replaces; one with a leading dot is kept as given.
+        ''' </summary>
         Public Sub AddOrUpdateCookie(cookie As CoreWebView2Cookie)
-            Jar.Add(New Cookie(cookie.Name, cookie.Value, cookie.Path, cookie.Domain) With {
-                    .Expires = cookie.Expires, .HttpOnly = cookie.IsHttpOnly, .Secure = cookie.IsSecure})
+            Dim added As New Cookie(cookie.Name, cookie.Value, cookie.Path) With {
+                .Expires = cookie.Expires, .HttpOnly = cookie.IsHttpOnly, .Secure = cookie.IsSecure}
+            If cookie.Domain.StartsWith(".") Then added.Domain = cookie.Domain
+            Jar.Add(New Uri("https://" & cookie.Domain.TrimStart("."c)), added)
         End Sub
 
         Public Sub DeleteAllCookies()
