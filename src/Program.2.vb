@@ -84,9 +84,10 @@ Friend NotInheritable Class WebsiteLoginForm
         _initializing = True
         Try
             ' Each form gets a fresh user data folder, so cookies from earlier windows or runs are
-            ' never reused.
+            ' never reused; it is deleted once the browser has exited and released it.
             Dim root = IO.Path.Combine(AppContext.BaseDirectory, "LoginSessions", Guid.NewGuid().ToString("N"))
             Dim env = Await CoreWebView2Environment.CreateAsync(Nothing, root)
+            AddHandler env.BrowserProcessExited, Sub(sender, args) IO.Directory.Delete(root, True)
             Await _browser.EnsureCoreWebView2Async(env)
             _browser.CoreWebView2.Settings.IsPasswordAutosaveEnabled = False
             _browser.CoreWebView2.Settings.IsGeneralAutofillEnabled = False
