@@ -39,7 +39,7 @@ Friend NotInheritable Class GateProgressForm
                                     ' The bar counts tenths of a second, so Maximum 150 equals 15
                                     ' seconds; for example, 7.3 s gives 73. Min keeps Value inside
                                     ' Maximum on late ticks.
-                                    _bar.Value = Math.Min(150, CInt(_clock.Elapsed.TotalSeconds * 10.0))
+                                    _bar.Value = Math.Min(_bar.Maximum, CInt(_clock.Elapsed.TotalSeconds * 10.0))
                                     _status.Text = If(left > 0.0, _direction + " · " + Math.Ceiling(left).ToString() + " seconds remaining", "Timer finished · gate position unconfirmed")
                                     If left = 0.0 Then _timer.Stop()
                                 End Sub

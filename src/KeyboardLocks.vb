@@ -19,7 +19,7 @@ Friend NotInheritable Class KeyboardLocks
 
     Public Shared Function IsOn(key As KeyboardLock) As Boolean
         ' The low bit of GetKeyState is the toggle state.
-        Return (GetKeyState(CInt(key)) And 1) <> 0
+        Return (GetKeyState(key) And 1) <> 0
     End Function
 
     Public Shared Function SetState(key As KeyboardLock,
@@ -28,8 +28,8 @@ Friend NotInheritable Class KeyboardLocks
         If IsOn(key) = enabled Then Return True
         ' Num and Scroll Lock are sent as extended keys; Caps Lock is not.
         Dim extended As UInteger = If(key = KeyboardLock.CapsLock, 0UI, KeyEventExtended)
-        keybd_event(CByte(CInt(key)), 0, extended, UIntPtr.Zero)
-        keybd_event(CByte(CInt(key)), 0, extended Or KeyEventKeyUp, UIntPtr.Zero)
+        keybd_event(CByte(key), 0, extended, UIntPtr.Zero)
+        keybd_event(CByte(key), 0, extended Or KeyEventKeyUp, UIntPtr.Zero)
         ' Gives the toggle time to apply before the re-check. A lock that did not change yields
         ' False.
         Thread.Sleep(80)

@@ -42,25 +42,25 @@ Friend NotInheritable Class StateTriggerButton
             End Using
         End Using
 
-        Using asset = RoundedRect(plate, 10)
+        Using platePath = RoundedRect(plate, 10)
             ' Disabled colours take precedence over IsOn.
             Dim top = If(Not Enabled, Color.FromArgb(78, 87, 103),
                        If(IsOn, Color.FromArgb(16, 208, 137), DashboardThemes.Surface))
             Dim bottom = If(Not Enabled, Color.FromArgb(49, 58, 75),
                           If(IsOn, Color.FromArgb(0, 81, 65), Color.FromArgb(3, 19, 38)))
             Using fill = New LinearGradientBrush(plate, top, bottom, 90.0F)
-                graphics.FillPath(fill, asset)
+                graphics.FillPath(fill, platePath)
             End Using
 
             ' Outline and layered halo, green while the state is on.
-            Using holder = New Pen(If(IsOn, Color.FromArgb(70, 255, 180), DashboardThemes.Secondary), 1.1F)
-                graphics.DrawPath(holder, asset)
+            Using outline = New Pen(If(IsOn, Color.FromArgb(70, 255, 180), DashboardThemes.Secondary), 1.1F)
+                graphics.DrawPath(outline, platePath)
             End Using
             ' Strokes of width 6, 4 and 2, each at alpha 24, overlap so the halo is brightest next
             ' to the outline.
             For ledWidth = 6 To 2 Step -2
                 Using ledHalo = New Pen(Color.FromArgb(24, If(IsOn, Color.SpringGreen, DashboardThemes.Secondary)), ledWidth)
-                    graphics.DrawPath(ledHalo, asset)
+                    graphics.DrawPath(ledHalo, platePath)
                 End Using
             Next
             ' The gloss covers the top third of the plate, inset 5 px on each side.
