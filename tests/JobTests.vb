@@ -1,7 +1,7 @@
 Imports System.Net.Http
 Imports System.Text.Json
 
-''' <summary>One test for each job of the program (shared/PLAN.md), through its own classes.</summary>
+''' <summary>One test for each job of the program, through its own classes.</summary>
 Public Class JobTests
 
     <Fact>
